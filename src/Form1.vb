@@ -134,4 +134,9 @@ FehlerAufgetreten:
         MessageBox.Show("Something in the settings.ini is wrong !" & Chr(13) & Chr(10) & "Please check the syntax and the filenames !", "ERROR !!!", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End
     End Sub
+    Public Sub LadeStation(ByVal n As Integer)
+        ' Station n stands on line n of stations.ini.
+        url = IO.File.ReadAllLines(".\config\stations.ini")(n - 1)
+        AxWindowsMediaPlayer1.URL = url
+    End Sub
 End Class
