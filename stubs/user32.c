@@ -21,7 +21,7 @@ static int on_error(Display *d, XErrorEvent *e)
 {
     if (d != dpy)
         return other_handler(d, e);
-    failed = 1; /* the key is grabbed by another client */
+    failed = 1; /* any error of this connection; after a grab's XSync, another client holds the key */
     return 0;
 }
 
