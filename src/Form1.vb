@@ -116,8 +116,10 @@ Public Class Form1
         Dim indexExp As Integer
         params = Environment.GetCommandLineArgs()
         ' Index 0 is this program's own path, so only later arguments are forwarded, each
-        ' lowercased and joined by single spaces.
+        ' quoted (escaping its quotes and the backslashes before them), lowercased and joined by
+        ' single spaces.
         For indexExp = 1 To params.Length - 1
+            params(indexExp) = """" & System.Text.RegularExpressions.Regex.Replace(params(indexExp), "(\\+)(?=""|$)", "$1$1").Replace("""", "\""") & """"
             If arguments = "" Then
                 arguments = params(indexExp).ToLower()
             Else
