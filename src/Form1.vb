@@ -133,7 +133,7 @@ Public Class Form1
         Exit Sub
 
 FehlerAufgetreten:
-        MessageBox.Show("Something in the settings.ini is wrong !" & Chr(13) & Chr(10) & "Please check the syntax and the filenames !", "ERROR !!!", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        MessageBox.Show("Something in the settings.ini is wrong !" & vbCrLf & "Please check the syntax and the filenames !", "ERROR !!!", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End
     End Sub
     Public Sub LadeStation(ByVal n As Integer)
